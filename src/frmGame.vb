@@ -211,7 +211,9 @@ Public Class frmGame
         InfoGraphics = Graphics.FromImage(InfoAreaBmp)
 
         ' The form has to be shown and painted here because Load stays inside Main from this point
-        ' on. Delay's DoEvents then keeps menus and painting working.
+        ' on. Delay's DoEvents then keeps menus and painting working. Hide first, as Mono already
+        ' marks the form visible during Load, which would make Show do nothing.
+        Me.Hide()
         Me.Show()
         Me.Refresh()
 

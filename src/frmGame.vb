@@ -1848,9 +1848,9 @@ NextBlock:
                 FetchNewPiece = GetRandomNumber(0, 5)
             Loop
         ElseIf MenuDifficultyEasy.Checked Then 'Easy
-            Do Until FetchNewPiece <> 3 And FetchNewPiece <> 4 And FetchNewPiece <> PrevPiece
+            Do
                 FetchNewPiece = GetRandomNumber(0, 5)
-            Loop
+            Loop Until FetchNewPiece <> 3 And FetchNewPiece <> 4 And FetchNewPiece <> PrevPiece
         Else 'Normal
             FetchNewPiece = GetRandomNumber(0, 5)
         End If

@@ -939,6 +939,7 @@ Collision:
         Loop
 
         ShowBonus(GraphicsBuffer, 80, 170, "Bonus ", True, True, 0)
+        EndOfLevelBonus = 25000
         For j = 0 To i - 1
             StartmS = timeGetTime()
             Board(RNDPointsX(j), RNDPointsY(j)) = Nothing
@@ -949,10 +950,9 @@ Collision:
                 DrawText(GraphicsBuffer, "25000 - (Blocks Remaining x 100)", 20 + x, 250 + x, 10, FontStyle.Bold, IIf(x = 2, Brushes.Gold, Brushes.Black))
             Next x
 
-            ' This uses the removal index, so after the last removal the bonus is 25000 -
-            ' (BlocksRem - 1) x 100; with 12 blocks left it ends at 23900. With an empty playfield
-            ' the loop does not run, and EndOfLevelBonus keeps its earlier value.
-            EndOfLevelBonus = 25000 - (j * 100)
+            ' The bonus counts down 100 per block removed, ending at 25000 - (BlocksRem x 100); an
+            ' empty playfield keeps the full 25000 set above.
+            EndOfLevelBonus = 25000 - ((j + 1) * 100)
 
             For x = 0 To 2
                 DrawText(GraphicsBuffer, Str(EndOfLevelBonus) & " Pts", 55 + x, 275 + x, 20, FontStyle.Bold, IIf(x <> 0, Brushes.Red, Brushes.Black))

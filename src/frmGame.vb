@@ -114,6 +114,7 @@ Public Class frmGame
     Private PrevPlayerX As Integer
     Private PlayerPrevY As Integer
     Private PrevPieceIndex As Integer
+    Private PreRotateIndex As Integer
     Private ShiftPieceDown As Integer
     Private RowsCleared As Integer
     Private Score As Integer
@@ -520,8 +521,9 @@ ValidateMovement:
         ElseIf Rotate Then
             'Rotation is Achieved By Iterating Through Piece Data
             ' If The Rotated Piece Makes Contact With Another, It Is Rejected And
-            ' Piece CNT is Decremented To Negate Rotation Effects
+            ' Piece CNT is Restored To Negate Rotation Effects
             Dim CantRotate As Integer
+            PreRotateIndex = PieceIndex
             ' PieceData indexes by kind: 0 block, 1-4 L, 5-8 reverse L, 9-10 Z, 11-12 S, 13-14 I.
             ' Each case steps the index and wraps it within its range.
             Select Case PieceInUse
@@ -570,7 +572,7 @@ ValidateMovement:
 
     Public Sub ValidateRotate(ByVal CantRotate As Integer)
         If AreBlocksAdjacent(CantRotate, PlayerY, True) Then
-            PieceIndex = PieceIndex - 1 'Reject Rotate
+            PieceIndex = PreRotateIndex 'Reject Rotate
         Else
             PlayRotateSnd = True
             PlayerX = CantRotate

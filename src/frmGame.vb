@@ -2355,6 +2355,18 @@ NextBlock:
         MessageBox.Show(strMessageText, strMessageCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
+    Private Sub MenuGameInstructions_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuGameInstructions.Click
+        Dim strMessageText As String
+        Dim strMessageCaption As String
+        strMessageText = "Left and Right move the piece, Down drops it faster, Up or Space rotates it." & vbCrLf & _
+            "F1 starts a new game, F2 pauses, F5 switches full screen." & vbCrLf & _
+            "Full rows clear and score; two or more at once give a bonus." & vbCrLf & _
+            "Each level needs its rows cleared. The game ends after level 10, or when the stack reaches the top." & vbCrLf & _
+            "Easy deals no S or Z pieces, Hard no block or I pieces."
+        strMessageCaption = "Game Instructions"
+        MessageBox.Show(strMessageText, strMessageCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
+    End Sub
+
     Private Sub MenuScreenMode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuScreenMode.Click
         ' The menu text doubles as the mode flag. "Window Mode" means full screen is active, which
         ' frmGame_FormClosing checks before restoring the resolution.

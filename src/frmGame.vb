@@ -2238,6 +2238,15 @@ NextBlock:
         e.Graphics.DrawImage(ScrnBufferBmp, 0, 0)
     End Sub
 
+    Private Sub frmGame_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) _
+        Handles Me.KeyDown
+        ' Mono's DoEvents, which runs the whole game loop, does not act on menu shortcut keys, so
+        ' F1, F2 and F5 are handed to their menu items here. Windows acts on them before KeyDown.
+        For Each Item As ToolStripMenuItem In New ToolStripMenuItem() {MenuNew, MenuPause, MenuScreenMode}
+            If Item.ShortcutKeys = e.KeyData AndAlso Item.Enabled Then Item.PerformClick()
+        Next
+    End Sub
+
     Private Sub frmGame_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) _
         Handles Me.FormClosing
         If AppRunning Then

@@ -241,34 +241,29 @@ Public Class PlayTests
         Assert.Equal("Resume", TextWhilePaused)
     End Sub
 
+    ''' <summary>400 pieces in a row, as FetchNewPiece deals them.</summary>
+    Private Shared Function Deal(ByVal form As frmGame) As List(Of Integer)
+        Return Enumerable.Range(1, 400).Select(Function(i) CInt(Run(form, "FetchNewPiece"))).ToList()
+    End Function
+
     <Fact>
     Public Sub DifficultyChoosesThePiecesDealt()
         Dim form As frmGame = InGame()
-        Dim Picks As New List(Of Integer)
         form.MenuDifficultyEasy.PerformClick()
-        For i = 1 To 400
-            Picks.Add(Run(form, "FetchNewPiece"))
-        Next
+        Dim Picks As List(Of Integer) = Deal(form)
         Assert.DoesNotContain(3, Picks)
         Assert.DoesNotContain(4, Picks)
-        Assert.All(Enumerable.Range(1, Picks.Count - 1), Sub(i) Assert.NotEqual(Picks(i - 1), Picks(i)))
+        Assert.All(Enumerable.Range(1, 399), Sub(i) Assert.NotEqual(Picks(i - 1), Picks(i)))
         ' Four pieces are allowed, so the block comes about one time in four, not every other time.
         Assert.InRange(Picks.Where(Function(p) p = 0).Count(), 50, 150)
 
         form.MenuDifficultyHard.PerformClick()
-        Picks.Clear()
-        For i = 1 To 400
-            Picks.Add(Run(form, "FetchNewPiece"))
-        Next
+        Picks = Deal(form)
         Assert.DoesNotContain(0, Picks)
         Assert.DoesNotContain(5, Picks)
-        Assert.All(Enumerable.Range(1, Picks.Count - 1), Sub(i) Assert.NotEqual(Picks(i - 1), Picks(i)))
+        Assert.All(Enumerable.Range(1, 399), Sub(i) Assert.NotEqual(Picks(i - 1), Picks(i)))
 
         form.MenuDifficultyNorm.PerformClick()
-        Picks.Clear()
-        For i = 1 To 400
-            Picks.Add(Run(form, "FetchNewPiece"))
-        Next
-        Assert.Equal({0, 1, 2, 3, 4, 5}, Picks.Distinct().OrderBy(Function(p) p))
+        Assert.Equal({0, 1, 2, 3, 4, 5}, Deal(form).Distinct().OrderBy(Function(p) p))
     End Sub
 End Class

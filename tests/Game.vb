@@ -30,11 +30,22 @@ Public Module Game
         Return Folder
     End Function
 
+    Private ReadOnly Opened As New List(Of frmGame)
+
     Private Function Open() As frmGame
         Dim form As New frmGame()
         AddHandler form.FormClosing, Sub(sender, e) e.Cancel = True
+        Opened.Add(form)
         Return form
     End Function
+
+    ''' <summary>Takes the forms of a test off the display, so that they cannot cover the next test's.</summary>
+    Public Sub DisposeForms()
+        For Each form As frmGame In Opened
+            form.Dispose()
+        Next
+        Opened.Clear()
+    End Sub
 
     ''' <summary>
     ''' A form through frmGame_Load with AppRunning already cleared, so Main returns at once and

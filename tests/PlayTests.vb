@@ -1,5 +1,10 @@
 ''' <summary>Jobs 2 to 8 and 10: play, from a new game to the high score table.</summary>
 Public Class PlayTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        DisposeForms()
+    End Sub
 
     Private Shared Function Board(ByVal form As frmGame) As Block(,)
         Return GetField(form, "Board")

@@ -1,5 +1,10 @@
 ''' <summary>Jobs 11 to 13: the Settings menu, and the settings and high scores kept between runs.</summary>
 Public Class SettingsTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        DisposeForms()
+    End Sub
 
     <Fact>
     Public Sub SettingsSwitchAndScoresAreNotSavedWhenOff()

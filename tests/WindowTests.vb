@@ -1,5 +1,10 @@
 ''' <summary>Jobs 1, 9, 14, 15 and 16: the window, its start and exit, and the Help menu.</summary>
 Public Class WindowTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        DisposeForms()
+    End Sub
 
     Private Function WaitFor(ByVal Condition As Func(Of Boolean)) As Boolean
         Dim Deadline As Date = Now.AddSeconds(30)

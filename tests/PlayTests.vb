@@ -181,6 +181,14 @@ Public Class PlayTests
         Assert.Equal(10, GetField(form, "Level"))
     End Sub
 
+    ''' <summary>Types the name into the high-score dialog once it is shown, and clicks OK.</summary>
+    Private Shared Sub EnterName(ByVal Name As String)
+        WhenShown(GetType(frmNameEntry), Sub(Dialog)
+                                             DirectCast(Dialog, frmNameEntry).txtName.Text = Name
+                                             DirectCast(Dialog, frmNameEntry).btnOK.PerformClick()
+                                         End Sub)
+    End Sub
+
     <Fact>
     Public Sub AStackAtTheSpawnPointEndsTheGameAndAHighScoreTakesItsPlace()
         Dim form As frmGame = InGame()
@@ -194,10 +202,7 @@ Public Class PlayTests
             Put(form, 5, y)
         Next
         SetField(form, "PlayerY", 1)
-        WhenShown(GetType(frmNameEntry), Sub(Dialog)
-                                             DirectCast(Dialog, frmNameEntry).txtName.Text = "Ada"
-                                             DirectCast(Dialog, frmNameEntry).btnOK.PerformClick()
-                                         End Sub)
+        EnterName("Ada")
         Run(form, "PlayerPiece")
         Assert.True(GetField(form, "GameOver"))
         Dim Names As String() = GetField(form, "Top5PlayerName")
@@ -206,10 +211,7 @@ Public Class PlayTests
         Assert.Equal({75000, 67500, 62000, 60000, 52500}, Scores.Take(5))
 
         SetField(form, "Score", 70000)
-        WhenShown(GetType(frmNameEntry), Sub(Dialog)
-                                             DirectCast(Dialog, frmNameEntry).txtName.Text = ""
-                                             DirectCast(Dialog, frmNameEntry).btnOK.PerformClick()
-                                         End Sub)
+        EnterName("")
         Run(form, "CheckForNewHighScore")
         Assert.Equal("Anonymous", Names(1))
         Assert.Equal(70000, Scores(1))

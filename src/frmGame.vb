@@ -1675,6 +1675,7 @@ NextBlock:
                 Exit For
             End If
         Next i
+        Me.Focus()
     End Sub
 
     Public Sub DrawText(ByVal Destination As Graphics, ByVal Text As String, ByVal x As Integer, ByVal y As Integer, ByVal FontSize As Integer, ByVal Style As FontStyle, ByVal Col As Brush)
@@ -2242,6 +2243,7 @@ NextBlock:
         Handles Me.KeyDown
         ' Mono's DoEvents, which runs the whole game loop, does not act on menu shortcut keys, so
         ' F1, F2 and F5 are handed to their menu items here. Windows acts on them before KeyDown.
+        ' Mono also takes the keyboard focus from the form when a dialog closes: Me.Focus() follows each.
         For Each Item As ToolStripMenuItem In New ToolStripMenuItem() {MenuNew, MenuPause, MenuScreenMode}
             If Item.ShortcutKeys = e.KeyData AndAlso Item.Enabled Then Item.PerformClick()
         Next
@@ -2362,6 +2364,7 @@ NextBlock:
         strMessageText = "Beta Rev 0.3, 11/09/08. Produced by Sam Carter." & vbCrLf & "Email: sam.carter@mail.example"
         strMessageCaption = "About"
         MessageBox.Show(strMessageText, strMessageCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Me.Focus()
     End Sub
 
     Private Sub MenuGameInstructions_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuGameInstructions.Click
@@ -2374,6 +2377,7 @@ NextBlock:
             "Easy deals no S or Z pieces, Hard no block or I pieces."
         strMessageCaption = "Game Instructions"
         MessageBox.Show(strMessageText, strMessageCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Me.Focus()
     End Sub
 
     Private Sub MenuScreenMode_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuScreenMode.Click

@@ -1614,6 +1614,7 @@ NextBlock:
         Dim Success As Integer
         Dim DevM As DEVMODE
         DevM = Nothing
+        DevM.dmSize = System.Runtime.InteropServices.Marshal.SizeOf(DevM)
         Success = EnumDisplaySettings(0, 0, DevM)
 
         DevM.dmFields = DM_PELSHEIGHT Or DM_PELSWIDTH

@@ -762,13 +762,16 @@ Collision:
     Public Sub ClearRow(ByVal Row As Integer)
         Dim j As Integer
         Dim i As Integer
-        ' Each row above Row moves down by one. Only the playfield columns move, so the wall stays
-        ' in place.
+        ' Each row above Row moves down by one and the top row is emptied. Only the playfield
+        ' columns move, so the wall stays in place.
         For j = Row To 1 Step -1
             For i = 0 To 10
                 Board(i, j) = Board(i, j - 1)
             Next i
         Next j
+        For i = 0 To 10
+            Board(i, 0) = Nothing
+        Next i
 
         If MenuSettingsPlaySounds.Checked = True Then
             SndDrop.Open()

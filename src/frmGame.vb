@@ -2328,6 +2328,15 @@ NextBlock:
 
     Private Sub MenuSettingsPlayMusic_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuSettingsPlayMusic.Click
         MenuSettingsPlayMusic.Checked = Not MenuSettingsPlayMusic.Checked
+        ' The title screen, before or after a game, has the title track.
+        If GameOver Then
+            If MenuSettingsPlayMusic.Checked = True Then
+                BkMusic1.PlayLooping()
+            Else
+                BkMusic1.Stop()
+            End If
+            Exit Sub
+        End If
         Select Case Level
             Case 1, 4, 7, 10
                 If MenuSettingsPlayMusic.Checked = True Then

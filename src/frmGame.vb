@@ -1589,6 +1589,7 @@ NextBlock:
         End Select
 
         GraphicsBuffer.FillRectangle(GradBrush, 0, 0, 265, 505)
+        GradBrush.Dispose()
     End Sub
 
     Public Sub InitEffects()
@@ -1688,6 +1689,8 @@ NextBlock:
         format = New StringFormat()
         format.FormatFlags = StringFormatFlags.NoFontFallback
         Destination.DrawString(Text, word, Col, x, y, format)
+        word.Dispose()
+        format.Dispose()
     End Sub
 
     Public Sub LoadScoreTable()
@@ -1800,11 +1803,11 @@ NextBlock:
     End Sub
 
     Public Sub WipeGraphicsBuffer()
-        GraphicsBuffer.FillRectangle(New SolidBrush(Color.Black), 0, 0, 505, 505)
+        GraphicsBuffer.FillRectangle(Brushes.Black, 0, 0, 505, 505)
     End Sub
 
     Public Sub WipeSecondaryGraphicsBuffer()
-        oGraphicsBuffer.FillRectangle(New SolidBrush(Color.Black), 0, 0, 505, 505)
+        oGraphicsBuffer.FillRectangle(Brushes.Black, 0, 0, 505, 505)
     End Sub
 
     Public Sub SetStartTime()

@@ -20,7 +20,7 @@ Public Class frmGame
         ''' The field order and the 32-character fixed strings must match the ANSI DEVMODE layout
         ''' expected by the "A" functions above.
         ''' </summary>
-        <VBFixedString(CCDEVICENAME), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=32)> Public dmDeviceName As String
+        <VBFixedString(CCDEVICENAME), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=CCDEVICENAME)> Public dmDeviceName As String
         Public dmSpecVersion As Int16
         Public dmDriverVersion As Int16
         Public dmSize As Int16
@@ -39,7 +39,7 @@ Public Class frmGame
         Public dmYResolution As Int16
         Public dmTTOption As Int16
         Public dmCollate As Int16
-        <VBFixedString(CCFORMNAME), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=32)> Public dmFormName As String
+        <VBFixedString(CCFORMNAME), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=CCFORMNAME)> Public dmFormName As String
         Public dmUnusedPadding As Int16
         Public dmBitsPerPel As Int32
         Public dmPelsWidth As Int32

@@ -112,7 +112,7 @@ Public Class frmGame
     Private PlayerX As Integer
     Private PlayerY As Integer
     Private PrevPlayerX As Integer
-    Private PlayerPrevY As Integer
+    Private PrevPlayerY As Integer
     Private PrevPieceIndex As Integer
     Private PreRotateIndex As Integer
     Private ShiftPieceDown As Integer
@@ -282,11 +282,11 @@ Public Class frmGame
                             ScanKeyboard()
                             ProcessPlayerInput()
                             'Validate Drop Piece
-                            PlayerY = PlayerY + (PlayerY > PlayerPrevY + 1) * 2
+                            PlayerY = PlayerY + (PlayerY > PrevPlayerY + 1) * 2
 
                             ' In the drop check just before this, a True comparison converts to
                             ' -1. So PlayerY drops back 2 when the piece is more than one row
-                            ' below where it was last drawn. Example: PlayerPrevY 4 and PlayerY 6
+                            ' below where it was last drawn. Example: PrevPlayerY 4 and PlayerY 6
                             ' give 6 + (-1 * 2) = 4.
                             If Not GameOver Then
                                 PlayerPiece()
@@ -377,7 +377,7 @@ Public Class frmGame
 
     ''' <summary>
     ''' The falling piece lives on the board as active blocks and is erased and redrawn every frame.
-    ''' PrevPlayerX, PlayerPrevY and PrevPieceIndex record what was last drawn so it can be erased.
+    ''' PrevPlayerX, PrevPlayerY and PrevPieceIndex record what was last drawn so it can be erased.
     ''' Only the bottom row is checked here: the left edge is held by ProcessPlayerInput and the
     ''' right edge by the wall columns.
     ''' </summary>
@@ -389,8 +389,8 @@ Public Class frmGame
         For j = 0 To 3
             For i = 0 To 3
                 If Me.PieceData(PrevPieceIndex, i, j) = 1 Then
-                    If Not Board(i + PrevPlayerX, j + PlayerPrevY) Is Nothing Then
-                        Board(i + PrevPlayerX, j + PlayerPrevY) = Nothing
+                    If Not Board(i + PrevPlayerX, j + PrevPlayerY) Is Nothing Then
+                        Board(i + PrevPlayerX, j + PrevPlayerY) = Nothing
                     End If
                 End If
             Next i
@@ -421,7 +421,7 @@ Public Class frmGame
 
         'Update Monitor Positions
         PrevPlayerX = PlayerX
-        PlayerPrevY = PlayerY
+        PrevPlayerY = PlayerY
         PrevPieceIndex = PieceIndex
         Exit Sub
 
@@ -434,7 +434,7 @@ ValidateMovement:
         End If
 
         'Lock Player Piece In Place, Fetch Next Piece
-        CreatePiece(PrevPlayerX, PlayerPrevY, PieceIndex, PieceColor, False, False)
+        CreatePiece(PrevPlayerX, PrevPlayerY, PieceIndex, PieceColor, False, False)
         PieceInUse = NextPiece
         PieceColor = NextPieceColor
         PieceIndex = GetPieceStartingIndex(PieceInUse)
@@ -443,7 +443,7 @@ ValidateMovement:
         PlayerX = 5
         PlayerY = 0
         PrevPlayerX = PlayerX
-        PlayerPrevY = PlayerY
+        PrevPlayerY = PlayerY
         ShiftPieceDown = 0
 
         'Are We Placing Player Piece Too High ?
@@ -462,7 +462,7 @@ ValidateMovement:
 
         'Update Monitor Positions
         PrevPlayerX = PlayerX
-        PlayerPrevY = PlayerY
+        PrevPlayerY = PlayerY
         PrevPieceIndex = PieceIndex
     End Sub
 
@@ -522,7 +522,7 @@ ValidateMovement:
             'Rotation is Achieved By Iterating Through Piece Data
             ' If The Rotated Piece Makes Contact With Another, It Is Rejected And
             ' Piece CNT is Restored To Negate Rotation Effects
-            Dim CantRotate As Integer
+            Dim RotatedX As Integer
             PreRotateIndex = PieceIndex
             ' PieceData indexes by kind: 0 block, 1-4 L, 5-8 reverse L, 9-10 Z, 11-12 S, 13-14 I.
             ' Each case steps the index and wraps it within its range.
@@ -532,29 +532,29 @@ ValidateMovement:
                     ' The L wraps as 1→2→3→4, then 4 Mod 4 + 1 = 1.
                     PieceIndex = PieceIndex Mod 4
                     PieceIndex = PieceIndex + 1
-                    CantRotate = EnforceScrnBounds()
-                    ValidateRotate(CantRotate)
+                    RotatedX = EnforceScrnBounds()
+                    ValidateRotate(RotatedX)
                 Case 2  'L reverse
                     PieceIndex = PieceIndex + 1
                     ' A True comparison is -1. Example: index 8 becomes 9, then 9 + (-1 * 4) = 5.
                     PieceIndex = PieceIndex + (PieceIndex > 8) * 4
-                    CantRotate = EnforceScrnBounds()
-                    ValidateRotate(CantRotate)
+                    RotatedX = EnforceScrnBounds()
+                    ValidateRotate(RotatedX)
                 Case 3  'Z
                     PieceIndex = PieceIndex + 1
                     PieceIndex = PieceIndex + (PieceIndex > 10) * 2
-                    CantRotate = EnforceScrnBounds()
-                    ValidateRotate(CantRotate)
+                    RotatedX = EnforceScrnBounds()
+                    ValidateRotate(RotatedX)
                 Case 4  'S
                     PieceIndex = PieceIndex + 1
                     PieceIndex = PieceIndex + (PieceIndex > 12) * 2
-                    CantRotate = EnforceScrnBounds()
-                    ValidateRotate(CantRotate)
+                    RotatedX = EnforceScrnBounds()
+                    ValidateRotate(RotatedX)
                 Case 5  'I
                     PieceIndex = PieceIndex + 1
                     PieceIndex = PieceIndex + (PieceIndex > 14) * 2
-                    CantRotate = EnforceScrnBounds()
-                    ValidateRotate(CantRotate)
+                    RotatedX = EnforceScrnBounds()
+                    ValidateRotate(RotatedX)
             End Select
             If MenuSettingsPlaySounds.Checked = True Then
                 If PlayRotateSnd = True Then
@@ -570,12 +570,12 @@ ValidateMovement:
         MoveRight = False
     End Sub
 
-    Public Sub ValidateRotate(ByVal CantRotate As Integer)
-        If AreBlocksAdjacent(CantRotate, PlayerY, True) Then
+    Public Sub ValidateRotate(ByVal RotatedX As Integer)
+        If AreBlocksAdjacent(RotatedX, PlayerY, True) Then
             PieceIndex = PreRotateIndex 'Reject Rotate
         Else
             PlayRotateSnd = True
-            PlayerX = CantRotate
+            PlayerX = RotatedX
         End If
     End Sub
 
@@ -633,17 +633,17 @@ Collision:
     ''' 300 + 1500.
     ''' </summary>
     Public Sub CheckCompletedRows()
-        Dim Blocks As Integer
+        Dim BlocksInRow As Integer
         Dim i As Integer
         Dim j As Integer
 
         For j = 0 To 20
             For i = 0 To 10
                 If Not Me.Board(i, j) Is Nothing Then
-                    Blocks = Blocks + 1
+                    BlocksInRow = BlocksInRow + 1
                 End If
                 ' 11 is the playfield width, columns 0 to 10; the wall columns are not counted.
-                If Blocks = 11 Then
+                If BlocksInRow = 11 Then
                     If MenuSettingsPlaySounds.Checked = True Then
                         SndClear.Open()
                         SndClear.PlayEffect()
@@ -657,7 +657,7 @@ Collision:
                 End If
 
             Next i
-            Blocks = 0
+            BlocksInRow = 0
         Next j
 
         Me.CheckRows = False
@@ -702,21 +702,21 @@ Collision:
         End If
         Dim i As Integer
         Dim j As Integer
-        Dim MaxDepth As Integer
+        Dim Depth As Integer
         ' The loop bound is read once, so raising CNT inside a FullCycle pass does not lengthen
         ' it.
-        For MaxDepth = 1 To CNT
+        For Depth = 1 To CNT
             If FullCycle = True Then
                 StartmS = timeGetTime()
             End If
             For j = 0 To 1
-                DrawText(Destination, Text, x + j, y + j + MaxDepth, 20, FontStyle.Bold Or FontStyle.Italic, IIf(j <> 0, Brushes.Red, Brushes.Black))
+                DrawText(Destination, Text, x + j, y + j + Depth, 20, FontStyle.Bold Or FontStyle.Italic, IIf(j <> 0, Brushes.Red, Brushes.Black))
             Next j
             ' After the For loop j is 2, so this layer sits 2 px right and down of the black one.
             If Pulse > 1 Then
-                DrawText(Destination, Text, x + j, y + j + MaxDepth, 20, FontStyle.Bold Or FontStyle.Italic, Brushes.Yellow)
+                DrawText(Destination, Text, x + j, y + j + Depth, 20, FontStyle.Bold Or FontStyle.Italic, Brushes.Yellow)
             Else
-                DrawText(Destination, Text, x + j, y + j + MaxDepth, 20, FontStyle.Bold Or FontStyle.Italic, Brushes.Red)
+                DrawText(Destination, Text, x + j, y + j + Depth, 20, FontStyle.Bold Or FontStyle.Italic, Brushes.Red)
             End If
 
             If FullCycle = True Then
@@ -727,13 +727,13 @@ Collision:
                 Pulse = Pulse + 1
                 Pulse = Pulse Mod 4
                 PlayField.Invalidate(New Rectangle(0, 0, 505, 540))
-                DrawText(Destination, Text, x + j, y + j + MaxDepth, 20, FontStyle.Bold Or FontStyle.Italic, Brushes.Red)
+                DrawText(Destination, Text, x + j, y + j + Depth, 20, FontStyle.Bold Or FontStyle.Italic, Brushes.Red)
             End If
-        Next MaxDepth
+        Next Depth
         Pulse = Pulse + 1
         Pulse = Pulse Mod 4
         If CNT >= 30 Then
-            DrawText(Destination, Text, x + j, y + j + MaxDepth, 20, FontStyle.Bold Or FontStyle.Italic, Brushes.Yellow)
+            DrawText(Destination, Text, x + j, y + j + Depth, 20, FontStyle.Bold Or FontStyle.Italic, Brushes.Yellow)
             DoingBonus = False
             CNT = 0
         End If
@@ -1166,9 +1166,9 @@ Collision:
         Dim j As Integer
         Dim Frame As Integer
         Dim Count As Integer
-        Dim Valid As Boolean
+        Dim OnTitle As Boolean
         Dim Table As Integer
-        Dim ValidateTitle As Integer
+        Dim TitleCellsPlaced As Integer
         Dim TestX As Integer
         Dim TestY As Integer
         ' The title builds over 50 frames of 51 ms or more, and a new game or close request exits
@@ -1191,20 +1191,20 @@ Collision:
                     If Board(TestX, TestY) Is Nothing Then
                         For j = 0 To 46
                             If TestX = TitleX(j) AndAlso TestY = TitleY(j) Then
-                                Valid = True
+                                OnTitle = True
                                 Exit For
                             End If
                         Next j
-                        If Not Valid Then
+                        If Not OnTitle Then
                             Board(TestX, TestY) = New Block(Blocks, "Cyan", False)
                             Board(TestX, TestY).DrawSprite(GraphicsBuffer, TestX, TestY)
                             Count = Count + 1
                             GoTo NextBlock
                         End If
                     End If
-                    ' A failed try does not count toward the 8 per frame, and Valid is reset for
+                    ' A failed try does not count toward the 8 per frame, and OnTitle is reset for
                     ' the next try.
-                    Valid = False
+                    OnTitle = False
                     Continue Do
                 End If
 NextBlock:
@@ -1213,7 +1213,7 @@ NextBlock:
 
             'Generate Title Sprites, One Out of Each List
 
-            If ValidateTitle < 47 Then
+            If TitleCellsPlaced < 47 Then
                 ' 47 is the total of the six letter lists (7 + 11 + 7 + 10 + 5 + 7). One title
                 ' cell is added per frame, so the 50 frames fill every title cell before the final
                 ' loop reads them.
@@ -1254,7 +1254,7 @@ NextBlock:
                     End If
                 Loop Until 1 = 0
                 'Add to Board(), and Flash Text
-                ValidateTitle = ValidateTitle + 1
+                TitleCellsPlaced = TitleCellsPlaced + 1
                 Select Case Table
                     Case 0
                         Board(TestX, TestY) = New Block(Blocks, "Red", False)
@@ -1449,8 +1449,8 @@ NextBlock:
 
     Public Sub RenderRain(ByVal OverrideRandom As Boolean)
         Static InUse As Boolean
-        Static Bgnd As Integer
-        Static fx As Integer
+        Static RestartGroups As Integer
+        Static Restarts As Integer
         Dim i As Integer
         Dim PrevX As Integer
         Dim PrevY As Integer
@@ -1482,23 +1482,23 @@ NextBlock:
                 PrevX = PrevX + (Rain(i, 2) * 5 * (Math.Sin(565.2)))
                 PrevY = PrevY + (Rain(i, 2) * 5 * (Math.Cos(565.2)))
 
-                ' Drops past y 400 restart above the top. fx counts restarts and Bgnd counts
-                ' groups of 50, and the shower ends when Bgnd exceeds 10, after about 550
-                ' restarts. With OverrideRandom True it starts again on the next frame.
+                ' Drops past y 400 restart above the top. Restarts counts them and RestartGroups
+                ' counts groups of 50, and the shower ends when RestartGroups exceeds 10, after
+                ' about 550 restarts. With OverrideRandom True it starts again on the next frame.
                 If PrevY > 400 Then
                     PrevX = Rnd(1) * 350
                     PrevY = Rnd(1) * -50
-                    fx = fx + 1
+                    Restarts = Restarts + 1
                 End If
                 Rain(i, 0) = PrevX
                 Rain(i, 1) = PrevY
-                If fx = 50 Then
-                    Bgnd = Bgnd + 1
-                    fx = 0
+                If Restarts = 50 Then
+                    RestartGroups = RestartGroups + 1
+                    Restarts = 0
                 Else
-                    If Bgnd > 10 Then
-                        fx = 0
-                        Bgnd = 0
+                    If RestartGroups > 10 Then
+                        Restarts = 0
+                        RestartGroups = 0
                         InUse = False
                     End If
 
@@ -1518,7 +1518,7 @@ NextBlock:
         Dim dx As Integer
         Dim StartY As Single
         Dim Dy As Single
-        Dim BublType As Integer
+        Dim Phase As Integer
         If InUse = False Then
             If OverrideRandom = False Then
                 Dim Rndm As Integer = Rnd() * 2500
@@ -1542,15 +1542,15 @@ NextBlock:
                 ' 5 colour choice.
                 StartX = Bubbles(i, 0)
                 dx = Bubbles(i, 1)
-                BublType = Bubbles(i, 2)
+                Phase = Bubbles(i, 2)
                 StartY = Bubbles(i, 3)
                 Dy = Bubbles(i, 4)
-                x = StartX + (dx * Math.Sin(BublType * 6.28) * Math.Cos(BublType / 100))
+                x = StartX + (dx * Math.Sin(Phase * 6.28) * Math.Cos(Phase / 100))
                 StartY = StartY - Dy
-                BublType = BublType + 1
+                Phase = Phase + 1
                 If StartY > 50 Then
                     GraphicsBuffer.DrawEllipse(Pens.Blue, x, StartY, 4, 4)
-                    Bubbles(i, 2) = BublType
+                    Bubbles(i, 2) = Phase
                     Bubbles(i, 3) = StartY
                     Dim tmpPen As Pen
                     If Bubbles(i, 5) = 1 Then
@@ -1684,12 +1684,12 @@ NextBlock:
     End Sub
 
     Public Sub DrawText(ByVal Destination As Graphics, ByVal Text As String, ByVal x As Integer, ByVal y As Integer, ByVal FontSize As Integer, ByVal Style As FontStyle, ByVal Col As Brush)
-        Dim word As New Font("MS Sans Serif", FontSize, Style)
+        Dim TextFont As New Font("MS Sans Serif", FontSize, Style)
         Dim format As System.Drawing.StringFormat
         format = New StringFormat()
         format.FormatFlags = StringFormatFlags.NoFontFallback
-        Destination.DrawString(Text, word, Col, x, y, format)
-        word.Dispose()
+        Destination.DrawString(Text, TextFont, Col, x, y, format)
+        TextFont.Dispose()
         format.Dispose()
     End Sub
 

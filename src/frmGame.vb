@@ -2303,7 +2303,7 @@ NextBlock:
         GameOver = False
     End Sub
 
-    Private Sub PauseToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuPause.Click
+    Private Sub MenuPause_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuPause.Click
         Paused = Not Paused
         If Paused Then
             MenuPause.Text = "Resume"

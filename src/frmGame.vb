@@ -1317,7 +1317,6 @@ NextBlock:
 
     Public Sub RenderDriftingCloud()
         Static CNT(2) As Integer
-        Static Dly As Integer
         Static Right As Boolean
         Static Left As Boolean
         Static XOffs As Integer
@@ -1344,7 +1343,7 @@ NextBlock:
         End If
 
         Dim r As Rectangle
-        r = New Rectangle(175 - XOffs, 115 + Dly, 60, 45)
+        r = New Rectangle(175 - XOffs, 115, 60, 45)
         GraphicsBuffer.DrawImage(Cloud, r, 0, 0, 60, 45, GraphicsUnit.Pixel, ImageAttributes)
 
     End Sub

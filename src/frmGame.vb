@@ -793,7 +793,7 @@ Collision:
         RenderClouds()
         ' Bubbles always show on levels 1 and 4, the glider on 1 and 5, and rain on 3 and 8; on
         ' other levels they start at random.
-        RenderBubble(IIf(Level = 1 Or Level = 4, True, False))
+        RenderBubble(Level = 1 Or Level = 4)
 
         Dim x As Integer
         Dim y As Integer
@@ -804,8 +804,8 @@ Collision:
                 End If
             Next
         Next
-        RenderGlider(IIf(Level = 1 Or Level = 5, True, False))
-        RenderRain(IIf(Level = 3 Or Level = 8, True, False))
+        RenderGlider(Level = 1 Or Level = 5)
+        RenderRain(Level = 3 Or Level = 8)
         DrawInfoArea()
 
         If DoingBonus Then
@@ -1226,28 +1226,28 @@ NextBlock:
                     Select Case Table
                         Case 0
                             j = Int(Rnd() * 7)
-                            TestX = TitleL1X.GetValue(j)
-                            TestY = TitleL1Y.GetValue(j)
+                            TestX = TitleL1X(j)
+                            TestY = TitleL1Y(j)
                         Case 1
                             j = Int(Rnd() * 11)
-                            TestX = TitleL2X.GetValue(j)
-                            TestY = TitleL2Y.GetValue(j)
+                            TestX = TitleL2X(j)
+                            TestY = TitleL2Y(j)
                         Case 2
                             j = Int(Rnd() * 7)
-                            TestX = TitleL3X.GetValue(j)
-                            TestY = TitleL3Y.GetValue(j)
+                            TestX = TitleL3X(j)
+                            TestY = TitleL3Y(j)
                         Case 3
                             j = Int(Rnd() * 10)
-                            TestX = TitleL4X.GetValue(j)
-                            TestY = TitleL4Y.GetValue(j)
+                            TestX = TitleL4X(j)
+                            TestY = TitleL4Y(j)
                         Case 4
                             j = Int(Rnd() * 5)
-                            TestX = TitleL5X.GetValue(j)
-                            TestY = TitleL5Y.GetValue(j)
+                            TestX = TitleL5X(j)
+                            TestY = TitleL5Y(j)
                         Case 5
                             j = Int(Rnd() * 7)
-                            TestX = TitleL6X.GetValue(j)
-                            TestY = TitleL6Y.GetValue(j)
+                            TestX = TitleL6X(j)
+                            TestY = TitleL6Y(j)
                     End Select
                     If Board(TestX, TestY) Is Nothing Then
                         Exit Do
@@ -1285,8 +1285,8 @@ NextBlock:
             StartmS = timeGetTime()
             ' Every title cell is set by now, as the frame count above ensures.
             For j = 0 To 46
-                TestX = TitleX.GetValue(j)
-                TestY = TitleY.GetValue(j)
+                TestX = TitleX(j)
+                TestY = TitleY(j)
                 Board(TestX, TestY).ImageAttributes.SetGamma(1)
                 Board(TestX, TestY).ImageAttributes.SetColorMatrix(AlphaBlendingMatrix(200))
                 Board(TestX, TestY).DrawSprite(GraphicsBuffer, TestX, TestY)

@@ -1614,19 +1614,18 @@ NextBlock:
     ''' height. Flags 0 applies the change dynamically.
     ''' </summary>
     Public Sub ChangeScrnRes(ByVal Width As Integer, ByVal Height As Integer)
-        Dim Success As Integer
         Dim DevM As DEVMODE
         DevM = Nothing
         DevM.dmSize = System.Runtime.InteropServices.Marshal.SizeOf(DevM)
-        Success = EnumDisplaySettings(0, 0, DevM)
+        EnumDisplaySettings(0, 0, DevM)
 
         DevM.dmFields = DM_PELSHEIGHT Or DM_PELSWIDTH
         DevM.dmPelsWidth = Width
         DevM.dmPelsHeight = Height
         DevM.dmBitsPerPel = 24
 
-        Success = ChangeDisplaySettings(DevM, 0)
-        Success = EnumDisplaySettings(0, 0, DevM)
+        ChangeDisplaySettings(DevM, 0)
+        EnumDisplaySettings(0, 0, DevM)
     End Sub
 
     Public Sub InitDelay()

@@ -1,4 +1,4 @@
-''' <summary>Jobs 2 to 8 and 10: play, from a new game to the high score table.</summary>
+''' <summary>Play, from a new game to the high score table.</summary>
 Public Class PlayTests
     Implements IDisposable
 

@@ -1,4 +1,4 @@
-''' <summary>Jobs 11 to 13: the Settings menu, and the settings and high scores kept between runs.</summary>
+''' <summary>The Settings menu, and the settings and high scores kept between runs.</summary>
 Public Class SettingsTests
     Implements IDisposable
 

@@ -1,4 +1,4 @@
-''' <summary>Jobs 1, 9, 14, 15 and 16: the window, its start and exit, the Help menu, and F1 after a dialog.</summary>
+''' <summary>The window, its start and exit, the Help menu, and F1 after a dialog.</summary>
 Public Class WindowTests
     Implements IDisposable
 

@@ -521,7 +521,7 @@ ValidateMovement:
         ElseIf Rotate Then
             'Rotation is Achieved By Iterating Through Piece Data
             ' If The Rotated Piece Makes Contact With Another, It Is Rejected And
-            ' Piece CNT is Restored To Negate Rotation Effects
+            ' PieceIndex is Restored From PreRotateIndex To Negate Rotation Effects
             Dim RotatedX As Integer
             PreRotateIndex = PieceIndex
             ' PieceData indexes by kind: 0 block, 1-4 L, 5-8 reverse L, 9-10 Z, 11-12 S, 13-14 I.
